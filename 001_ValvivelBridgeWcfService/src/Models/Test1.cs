@@ -1,0 +1,11 @@
+using System.ServiceModel;
+
+namespace ValvivelBridgeWcfService.Models
+{
+    /// <summary>
+    /// Declares no members, so it carries no data or behavior.
+    /// </summary>
+    public class Test1
+    {
+    }
+}

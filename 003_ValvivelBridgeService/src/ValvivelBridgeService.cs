@@ -1,0 +1,312 @@
+using ValvivelBridgeServiceBusiness.BLL;
+using ValvivelBridgeWcfService;
+using System;
+using System.Collections.Generic;
+using System.Configuration;
+using System.Configuration.Install;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.ServiceModel;
+using System.ServiceProcess;
+using System.Threading;
+
+namespace ValvivelBridgeService
+{
+    public class ValvivelBridgeService : ServiceBase
+    {
+        private string LogFileName;
+        private ServiceHost host;
+
+        public readonly List<clsAppStatusSite> AppStatusSiteList = new List<clsAppStatusSite>();
+        private readonly List<SitePMSDataProcessor> SiteProcessorList = new List<SitePMSDataProcessor>();
+
+        private bool _IsAppConfigChanged;
+        private readonly object AppConfigChangedLocker = new object();
+        private bool IsAppConfigChanged
+        {
+            get
+            {
+                lock (AppConfigChangedLocker)
+                {
+                    return _IsAppConfigChanged;
+                }
+            }
+            set
+            {
+                lock (AppConfigChangedLocker)
+                {
+                    _IsAppConfigChanged = value;
+                }
+            }
+        }
+
+        public ValvivelBridgeService()
+        {
+            InitializeComponent();
+        }
+
+        protected override void OnStart(string[] args)
+        {
+            // start wcf service
+            ValvivelBridgeWcfService.ValvivelBridgeWcfService service = new ValvivelBridgeWcfService.ValvivelBridgeWcfService();
+
+
+            // The handler is attached before the host opens, so no change notification is missed.
+            service.NotifyAppConfigChange += AppConfigChanged;
+            // The host is built around this single service instance, so every client shares it and
+            // its event.
+            host = new ServiceHost(service);
+
+            host?.Open();
+            Console.WriteLine("Wcf Service started at: " + DateTime.Now);
+
+            LoadAppConfiguration();
+            // This clears any change flag raised during startup, because the configuration was
+            // just loaded.
+            IsAppConfigChanged = false;
+        }
+
+        private void AppConfigChanged(object sender)
+        {
+            var IsProcessorRunning = AppStatusSiteList.Any(s => !string.Equals(s.State, "Idle"));
+
+            // This blocks the calling thread for one second before reloading.
+            Thread.Sleep(1000);
+            LoadAppConfiguration();
+
+            // update UI
+            UpdateUI();
+        }
+
+        private void UpdateUI()
+        {
+            try
+            {
+                LogWrite("**I**", "UpdateUI");
+                if (ValvivelBridgeWcfService.ValvivelBridgeWcfService.Callback != null)
+                {
+                    // The client receives copies of the site status, not the internal objects.
+                    ValvivelBridgeWcfService.AppStatusSite[] TSites = AppStatusSiteList.Select(s => new ValvivelBridgeWcfService.AppStatusSite()
+                    {
+                        SiteName = s.SiteName,
+                        SiteCode = s.SiteCode,
+                        State = s.State,
+                        RecordCount = s.RecordCount,
+                        ErrorCount = s.ErrorCount,
+                        LastProcessTime = s.LastProcessTime
+                    }).ToArray();
+
+                    ValvivelBridgeWcfService.ValvivelBridgeWcfService.Callback.SetStatusSites(TSites);
+                }
+            }
+            catch (Exception ex)
+            {
+
+            }
+        }
+
+        protected override void OnStop()
+        {
+            host?.Close();
+        }
+
+        // internal method for testing only.
+        internal void TestStartupAndStop(string[] args)
+        {
+            this.OnStart(args);
+            Console.ReadLine();
+            this.OnStop();
+        }
+
+        public void LogWrite(string TypeStr, string logstr, bool logToFileOnly = false)
+        {
+            // PROCESS_COMPLETE messages are never written to the log. They only mark a point where
+            // a pending configuration reload may run.
+            if (logstr.Contains("PROCESS_COMPLETE"))
+            {
+                // The reload waits until no site is in the "Starting Data Synchronization" state.
+                // The flag is cleared before reloading so the reload is applied only once.
+                if (IsAppConfigChanged)
+                {
+                    var any_starting_data_sync = AppStatusSiteList.Any(s => string.Equals(s.State, "Starting Data Synchronization"));
+                    if (!any_starting_data_sync)
+                    {
+                        IsAppConfigChanged = false;
+                        Thread.Sleep(1000);
+                        LoadAppConfiguration();
+                        // update UI
+                        UpdateUI();
+                    }
+                }
+            }
+            else
+            {
+                // The timestamp is in UTC.
+                string str = string.Concat(DateTime.UtcNow.ToString("yyyy/MM/dd hh:mm:ss"), ",", TypeStr, ",", logstr);
+                WriteToFile(str);
+
+                if (!logToFileOnly && ValvivelBridgeWcfService.ValvivelBridgeWcfService.Callback != null)
+                {
+                    try
+                    {
+                        ValvivelBridgeWcfService.ValvivelBridgeWcfService.Callback.LogWrite(TypeStr, logstr);
+                    }
+                    catch (Exception ex)
+                    {
+
+                    }
+                }
+            }
+        }
+
+        static readonly object _object = new object();
+        /// <summary>
+        /// Updates one property of one site by name and forwards the change to the monitoring
+        /// client. An out-of-range index or an unknown property name is ignored.
+        /// </summary>
+        public void UpdateAppStatusSiteList(int Index, string PropertyName, object NewValue, bool Increment = false)
+        {
+            // This lock is static, so it is shared by every service instance.
+            lock (_object)
+            {
+                if ((Index >= 0 && Index < AppStatusSiteList.Count))
+                {
+                    clsAppStatusSite Site = AppStatusSiteList[Index];
+                    Type t = typeof(clsAppStatusSite);
+                    PropertyInfo pi = t.GetProperty(PropertyName);
+                    if (pi != null)
+                    {
+                        object oldV = pi.GetValue(Site);
+                        // The increment applies only to int properties. For example, an old value
+                        // of 4 becomes 5 and the passed NewValue is ignored.
+                        if (Increment && pi.PropertyType == typeof(int))
+                        {
+                            NewValue = Convert.ToInt32(oldV) + 1;
+                        }
+
+                        try
+                        {
+                            if (ValvivelBridgeWcfService.ValvivelBridgeWcfService.Callback != null)
+                            {
+                                // Until the client has a status list, the whole list is sent and
+                                // this change is not stored on the site.
+                                if (ValvivelBridgeWcfService.ValvivelBridgeWcfService.StatusListNotInitiated)
+                                {
+                                    ValvivelBridgeWcfService.AppStatusSite[] TSites = AppStatusSiteList.Select(s => new ValvivelBridgeWcfService.AppStatusSite()
+                                    {
+                                        SiteName = s.SiteName,
+                                        SiteCode = s.SiteCode,
+                                        State = s.State,
+                                        RecordCount = s.RecordCount,
+                                        ErrorCount = s.ErrorCount,
+                                        LastProcessTime = s.LastProcessTime
+                                    }).ToArray();
+                                    ValvivelBridgeWcfService.ValvivelBridgeWcfService.Callback.SetStatusSites(TSites);
+                                }
+                                else
+                                {
+                                    // The value is stored and pushed only when it differs and a
+                                    // client is connected.
+                                    if (!object.Equals(oldV, NewValue))
+                                    {
+                                        pi.SetValue(Site, NewValue);
+                                        ValvivelBridgeWcfService.ValvivelBridgeWcfService.Callback.UpdateStatusSite(Index, PropertyName, NewValue, Increment);
+                                    }
+                                }
+                            }
+                        }
+                        catch (Exception ex)
+                        {
+
+                        }
+                    }
+                }
+            }
+        }
+
+        private void LoadAppConfiguration()
+        {
+            LogWrite("**I**", "Service Load App Configuration");
+
+            // cancel current tasks
+            SiteProcessorList.ForEach(sp => sp.CancelTask = true);
+
+            AppStatusSiteList.Clear();
+            SiteProcessorList.Clear();
+            // FileParser fills both lists and sets LogFileName by reference.
+            FileParser.LoadAppConfig(ref LogFileName, AppStatusSiteList, SiteProcessorList, UpdateAppStatusSiteList, LogWrite);
+
+            // start restarted/new tasks
+            if (AppStatusSiteList.Count > 0)
+            {
+                // Processors are started only when at least one site was loaded.
+                SiteProcessorList.ForEach(sp => sp.StartTask());
+            }
+        }
+
+        private void WriteToFile(Object item)
+        {
+            Console.WriteLine(item);
+
+            // Until a log file name is loaded, output goes only to the console. On the first load,
+            // the opening log line is therefore not written to the file.
+            if (!string.IsNullOrEmpty(LogFileName))
+            {
+                try
+                {
+                    // The file is opened in append mode and closed for every line.
+                    using (StreamWriter file = new StreamWriter(LogFileName, true))
+                    {
+                        file.WriteLine(item);
+                    }
+                }
+                catch (Exception ex)
+                {
+                    // supress exceptions while writing the logs
+                }
+            }
+        }
+
+        private System.ComponentModel.IContainer components = null;
+
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing && (components != null))
+            {
+                components.Dispose();
+            }
+            base.Dispose(disposing);
+        }
+
+        private void InitializeComponent()
+        {
+            components = new System.ComponentModel.Container();
+            this.ServiceName = "Service1";
+        }
+    }
+    static class Program
+    {
+        /// <summary>
+        /// The main entry point for the application.
+        /// </summary>
+        static void Main(string[] args)
+        {
+            // When run interactively, the service runs in the console until Enter is pressed.
+            if (Environment.UserInteractive)
+            {
+                ValvivelBridgeService service1 = new ValvivelBridgeService();
+                service1.TestStartupAndStop(args);
+            }
+            else
+            {
+                ServiceBase[] ServicesToRun;
+                ServicesToRun = new ServiceBase[]
+                {
+                    new ValvivelBridgeService()
+                };
+                ServiceBase.Run(ServicesToRun);
+            }
+        }
+    }
+}

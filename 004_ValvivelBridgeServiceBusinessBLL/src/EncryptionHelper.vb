@@ -1,0 +1,25 @@
+Imports System.IO
+Imports System.Security.Cryptography
+Imports System.Text
+
+Public Module EncryptionHelper
+    Public Const INIT_VECTOR As String = "REPLACE_WITH_INIT_VECTOR"
+
+    'Decrypt the given string
+    Public Function Decrypt(text As String) As String
+        Dim cryptoText As Byte() = Convert.FromBase64String(text)
+        Dim desAlg As SymmetricAlgorithm = DES.Create()
+        Dim bytDecrypted As Byte() = Nothing
+        Using ms = New MemoryStream(cryptoText)
+            Dim pdb As PasswordDeriveBytes = New PasswordDeriveBytes(INIT_VECTOR, Nothing)
+            Dim encryptor As ICryptoTransform = desAlg.CreateDecryptor(pdb.GetBytes(8), Encoding.UTF8.GetBytes(INIT_VECTOR))
+            Using cs = New CryptoStream(ms, encryptor, CryptoStreamMode.Read)
+                ReDim bytDecrypted(0 To cryptoText.Length - 1)
+                cs.Read(bytDecrypted, 0, cryptoText.Length)
+                cs.Close()
+            End Using
+            ms.Close()
+        End Using
+        Return Encoding.ASCII.GetString(bytDecrypted)
+    End Function
+End Module
