@@ -68,6 +68,7 @@ Public Class ApiManager
             Try
                 Dim reader As New System.IO.StreamReader(request.GetResponse().GetResponseStream())
                 Dim responseData As String = reader.ReadToEnd()
+                reader.Close()
                 Dim MyToken = JsonConvert.DeserializeObject(Of clsAuthToken)(responseData)
                 Me.AuthToken = MyToken.access_token
                 LogManager.LogDebug("Token Received")
@@ -129,6 +130,7 @@ Public Class ApiManager
         Try
             Dim reader As New System.IO.StreamReader(request.GetResponse().GetResponseStream())
             Dim responseData As String = reader.ReadToEnd()
+            reader.Close()
             Dim MyEndpoint = JsonConvert.DeserializeObject(Of clsEndpoint)(responseData)
             LogManager.LogDebug("Endpoint URL Received: " & MyEndpoint?.SLSyncAPIEndpoint)
             Return MyEndpoint?.SLSyncAPIEndpoint

@@ -3,7 +3,7 @@ Imports System.Security.Cryptography
 Imports System.Text
 
 Public Module EncryptionHelper
-    Public Const INIT_VECTOR As String = "REPLACE_WITH_INIT_VECTOR"
+    Public Const INIT_VECTOR As String = "YOUR_PASSPHRASE_HERE"
 
     'Decrypt the given string
     Public Function Decrypt(text As String) As String

@@ -63,6 +63,7 @@ Public Module FileParser
                 p.EasyCodeOption = site.EasyCodeOption
                 p.EnableAddingUnits = site.EnableAddingUnits
                 p.EnableVacateConflictedTenants = True
+                p.APISiteURL = If(ConfigurationManager.AppSettings("APISiteURL"), p.APISiteURL)
                 p.StatusListIndex = j
                 SiteProcessorList.Add(p)
             Next

@@ -162,7 +162,7 @@ Partial Public Class SitePMSDataProcessor
             End Try
         Next
         pmsdata.ProcessData = False
-        pmsdata.VersionInfo = Assembly.GetEntryAssembly().GetName().Version.ToString()
+        pmsdata.VersionInfo = If(Assembly.GetEntryAssembly(), Assembly.GetExecutingAssembly()).GetName().Version.ToString()
     End Sub
     Private Function ProcessPMSDataItem(Item As clsPMSDataElements) As Integer
         Dim vacantUnit As Boolean = False
