@@ -33,11 +33,11 @@ namespace RalveZo.ValvivelBridgeWcfService {
         void LogWrite(string Type, string Message);
         
         [System.ServiceModel.OperationContractAttribute(IsOneWay=true, Action="http://tempuri.org/IValvivelBridgeWcfService/SetStatusSites")]
-        void SetStatusSites(ValvivelBridgeServiceBusiness.AppStatusSite[] appStatusSites);
+        void SetStatusSites(global::ValvivelBridgeWcfService.AppStatusSite[] appStatusSites);
         
         [System.ServiceModel.OperationContractAttribute(IsOneWay=true, Action="http://tempuri.org/IValvivelBridgeWcfService/UpdateStatusSite")]
-        [System.ServiceModel.ServiceKnownTypeAttribute(typeof(ValvivelBridgeServiceBusiness.AppStatusSite[]))]
-        [System.ServiceModel.ServiceKnownTypeAttribute(typeof(ValvivelBridgeServiceBusiness.AppStatusSite))]
+        [System.ServiceModel.ServiceKnownTypeAttribute(typeof(global::ValvivelBridgeWcfService.AppStatusSite[]))]
+        [System.ServiceModel.ServiceKnownTypeAttribute(typeof(global::ValvivelBridgeWcfService.AppStatusSite))]
         void UpdateStatusSite(int Index, string PropertyName, object ItemValue, bool Increment);
     }
 }
