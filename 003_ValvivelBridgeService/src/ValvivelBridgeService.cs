@@ -8,6 +8,7 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.ServiceModel;
+using System.ServiceModel.Description;
 using System.ServiceProcess;
 using System.Threading;
 
@@ -57,6 +58,12 @@ namespace ValvivelBridgeService
             // The host is built around this single service instance, so every client shares it and
             // its event.
             host = new ServiceHost(service);
+            // Mono's ServiceHost takes only ServiceBehavior from the service's attributes; the
+            // others, such as GlobalErrorHandlerBehavior, are added here as .NET adds them.
+            foreach (IServiceBehavior behavior in service.GetType().GetCustomAttributes(typeof(IServiceBehavior), true))
+            {
+                if (!host.Description.Behaviors.Contains(behavior.GetType())) host.Description.Behaviors.Add(behavior);
+            }
 
             host?.Open();
             Console.WriteLine("Wcf Service started at: " + DateTime.Now);

@@ -160,6 +160,7 @@ namespace RalveZo
             // 
             this.lstSites.Anchor = ((System.Windows.Forms.AnchorStyles)(((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Bottom) 
             | System.Windows.Forms.AnchorStyles.Left)));
+            this.lstSites.DisplayMember = "SiteName";
             this.lstSites.IntegralHeight = false;
             this.lstSites.Location = new System.Drawing.Point(8, 38);
             this.lstSites.Name = "lstSites";

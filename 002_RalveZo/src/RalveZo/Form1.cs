@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.ServiceModel;
 using System.Windows.Forms;
 using RalveZo.Models;
@@ -85,9 +86,8 @@ namespace RalveZo
 
         private void ShowSiteList(int selectedIndex)
         {
-            lstSites.DataSource = null;
-            lstSites.DataSource = appConfig.SiteList;
-            lstSites.DisplayMember = "SiteName";
+            lstSites.Items.Clear();
+            lstSites.Items.AddRange(appConfig.SiteList.ToArray());
             lstSites.SelectedIndex = Math.Min(selectedIndex, appConfig.SiteList.Count - 1);
             lstSites_SelectedIndexChanged(lstSites, EventArgs.Empty);
         }
