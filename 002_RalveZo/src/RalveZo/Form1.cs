@@ -94,6 +94,7 @@ namespace RalveZo
 
         private void lstSites_SelectedIndexChanged(object sender, EventArgs e)
         {
+            if (showingSite) return;
             showingSite = true;
             dgvSite.Rows.Clear();
             if (lstSites.SelectedItem is Site site)
@@ -131,7 +132,10 @@ namespace RalveZo
             typeof(Site).GetProperty((string)row.Cells[0].Value).SetValue(site, row.Cells[1].Value);
             if ((string)row.Cells[0].Value == nameof(Models.Site.SiteName))
             {
-                BeginInvoke((Action)(() => ShowSiteList(lstSites.SelectedIndex)));
+                // Shows the new name in the list; the grid and its current cell stay.
+                showingSite = true;
+                lstSites.Items[lstSites.SelectedIndex] = site;
+                showingSite = false;
             }
         }
 
