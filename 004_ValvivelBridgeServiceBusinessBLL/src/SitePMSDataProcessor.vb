@@ -179,7 +179,7 @@ Partial Public Class SitePMSDataProcessor
                 Item.UnitInfo.AccessArea = 1
                 If EnableAddingUnits Then Item.UnitInfo.ObjectID = AddUnit(Item.UnitInfo.UnitName, Item.UnitInfo.UnitName, Item.UnitInfo.AccessArea, 0, 720, True)
                 If Item.UnitInfo.ObjectID > 0 Then
-                    UnitList.Add(Item.UnitInfo)
+                    UnitList.Add(New clsUnitElements With {.ObjectID = Item.UnitInfo.ObjectID, .UnitName = Item.UnitInfo.UnitName})
                 Else 'Skip Record
                     LogManager.LogError($"Unit Name {Item.UnitInfo.UnitName} not found")
                     pmsdataresult.DataRecords.Add($"Unit Name {Item.UnitInfo.UnitName} not found")

@@ -1,6 +1,7 @@
 // STAND-IN: a small replacement for the access-control cloud API, which these machines cannot reach.
 // It answers, from records kept in memory, exactly the REST calls that ApiManager (004) makes,
 // in the JSON shapes of BLL.vb, dsApi.vb and the element classes. Start: mono CloudApi.exe <port>
+// Like the cloud, it keeps each site key's records apart: a token is issued for one site_key and reaches only that site.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -15,11 +16,14 @@ namespace CloudApi
     public class CloudApiServer
     {
         public readonly string BaseUrl;
-        public readonly Dictionary<string, SortedDictionary<int, JObject>> Tables = new Dictionary<string, SortedDictionary<int, JObject>>();
+        // One set of the seven tables per site key; a Bearer call works on the tables of its token's site.
+        private readonly Dictionary<string, Dictionary<string, SortedDictionary<int, JObject>>> sites = new Dictionary<string, Dictionary<string, SortedDictionary<int, JObject>>>();
+        private static readonly string[] tableNames = { "accesslevels", "users", "units", "cards", "userstounits", "cardstounits", "userstoaccesslevels" };
+        private Dictionary<string, SortedDictionary<int, JObject>> tables;
         public readonly List<JObject> ProcessData = new List<JObject>();
         public readonly List<JObject> ProcessResults = new List<JObject>();
         private readonly Dictionary<string, int> lastIds = new Dictionary<string, int>();
-        private readonly HashSet<string> tokens = new HashSet<string>();
+        private readonly Dictionary<string, string> tokens = new Dictionary<string, string>();
         private readonly HttpListener listener = new HttpListener();
         private readonly object locker = new object();
 
@@ -27,10 +31,17 @@ namespace CloudApi
         {
             BaseUrl = "http://127.0.0.1:" + port;
             listener.Prefixes.Add(BaseUrl + "/");
-            foreach (string name in new[] { "accesslevels", "users", "units", "cards", "userstounits", "cardstounits", "userstoaccesslevels" })
+            foreach (string name in tableNames) lastIds[name] = 0;
+        }
+
+        /// <summary>The tables of a site key; a site key seen for the first time starts with empty tables.</summary>
+        public Dictionary<string, SortedDictionary<int, JObject>> TablesOf(string siteKey)
+        {
+            lock (locker)
             {
-                Tables[name] = new SortedDictionary<int, JObject>();
-                lastIds[name] = 0;
+                if (!sites.TryGetValue(siteKey, out var site))
+                    sites[siteKey] = site = tableNames.ToDictionary(name => name, name => new SortedDictionary<int, JObject>());
+                return site;
             }
         }
 
@@ -120,7 +131,7 @@ namespace CloudApi
                     return new JObject { ["error"] = "invalid_client", ["error_description"] = "Missing client credentials or site key" };
                 }
                 string token = Guid.NewGuid().ToString("N");
-                tokens.Add(token);
+                tokens[token] = form["site_key"];
                 return new JObject { ["access_token"] = token, ["token_type"] = "bearer", ["expires_in"] = 3600 };
             }
             if (Is("GET sites/getendpoints/*"))
@@ -132,15 +143,16 @@ namespace CloudApi
                 }
                 return new JObject { ["SiteKey"] = a[0], ["SLSyncAPIEndpoint"] = BaseUrl };
             }
-            if (!auth.StartsWith("Bearer ") || !tokens.Contains(auth.Substring(7)))
+            if (!auth.StartsWith("Bearer ") || !tokens.TryGetValue(auth.Substring(7), out string siteKey))
             {
                 status = 401;
                 return new JObject { ["error"] = "invalid_token", ["error_description"] = "Unknown bearer token" };
             }
+            tables = TablesOf(siteKey);
 
-            if (Is("GET */mod/0.0/*") && Tables.ContainsKey(a[0]))
+            if (Is("GET */mod/0.0/*") && tables.ContainsKey(a[0]))
             {
-                var table = Tables[a[0]];
+                var table = tables[a[0]];
                 var page = table.Values.Where(r => (int)r["ObjectID"] >= int.Parse(a[1])).Take(100).Select(r => (JObject)r.DeepClone()).ToList();
                 if (page.Count == 0) return null;
                 int next = (int)page.Last()["ObjectID"] + 1;
@@ -176,23 +188,23 @@ namespace CloudApi
             }
             if (Is("PUT cards/*"))
             {
-                var card = Tables["cards"][Find("cards", a[0])];
+                var card = tables["cards"][Find("cards", a[0])];
                 foreach (var p in Body().Properties()) card[p.Name] = p.Value;
                 return Done(0);
             }
             if (Is("POST users/*/suspended/*"))
             {
-                Tables["users"][Find("users", a[0])]["IsSuspended"] = a[1] == "true";
+                tables["users"][Find("users", a[0])]["IsSuspended"] = a[1] == "true";
                 return Done(0);
             }
             if (Is("POST units/*/suspended/*"))
             {
-                Tables["units"][Find("units", a[0])]["IsSuspended"] = a[1] == "True";
+                tables["units"][Find("units", a[0])]["IsSuspended"] = a[1] == "True";
                 return Done(0);
             }
             if (Is("POST units/rent/*"))
             {
-                var unit = Tables["units"].Values.FirstOrDefault(u => (string)u["UnitName"] == a[0]) ?? throw new KeyNotFoundException("Unit " + a[0]);
+                var unit = tables["units"].Values.FirstOrDefault(u => (string)u["UnitName"] == a[0]) ?? throw new KeyNotFoundException("Unit " + a[0]);
                 var b = Body();
                 int userId = Find("users", (string)b["StorLogixId"]);
                 int unitId = (int)unit["ObjectID"];
@@ -205,7 +217,7 @@ namespace CloudApi
             if (Is("PUT units/*/tousers/*"))
             {
                 int unitId = Find("units", a[0]), userId = Find("users", a[1]);
-                var links = Tables["userstounits"].Values.Where(l => (int)l["UnitId"] == unitId).ToList();
+                var links = tables["userstounits"].Values.Where(l => (int)l["UnitId"] == unitId).ToList();
                 if (!links.Any(l => (int)l["UserId"] == userId))
                     Add("userstounits", new JObject { ["UserId"] = userId, ["UnitId"] = unitId, ["UserNumber"] = Math.Max(2, links.Select(l => (int)l["UserNumber"] + 1).DefaultIfEmpty(2).Max()) });
                 return Done(0);
@@ -220,14 +232,14 @@ namespace CloudApi
             {
                 int unitId = Find("units", a[0]);
                 Unlink("userstounits", l => (int)l["UnitId"] == unitId);
-                Tables["units"][unitId]["IsRented"] = false;
-                Tables["units"][unitId]["IsSuspended"] = false;
+                tables["units"][unitId]["IsRented"] = false;
+                tables["units"][unitId]["IsSuspended"] = false;
                 return Done(0);
             }
             if (Is("PUT cards/*/tounits/*"))
             {
                 int cardId = Find("cards", a[0]), unitId = Find("units", a[1]);
-                if (!Tables["cardstounits"].Values.Any(l => (int)l["CardId"] == cardId && (int)l["UnitId"] == unitId))
+                if (!tables["cardstounits"].Values.Any(l => (int)l["CardId"] == cardId && (int)l["UnitId"] == unitId))
                     Add("cardstounits", new JObject { ["CardId"] = cardId, ["UnitId"] = unitId });
                 return Done(0);
             }
@@ -239,10 +251,10 @@ namespace CloudApi
             if (Is("DELETE users/*"))
             {
                 int userId = Find("users", a[0]);
-                Tables["cards"].Values.Where(c => (int)c["UserId"] == userId).Select(c => (int)c["ObjectID"]).ToList().ForEach(RemoveCard);
+                tables["cards"].Values.Where(c => (int)c["UserId"] == userId).Select(c => (int)c["ObjectID"]).ToList().ForEach(RemoveCard);
                 Unlink("userstounits", l => (int)l["UserId"] == userId);
                 Unlink("userstoaccesslevels", l => (int)l["UserId"] == userId);
-                Tables["users"].Remove(userId);
+                tables["users"].Remove(userId);
                 return Done(0);
             }
             if (Is("DELETE users/*/accesslevels/*"))
@@ -254,7 +266,7 @@ namespace CloudApi
             if (Is("GET users/*/cards"))
             {
                 int userId = Find("users", a[0]);
-                return new JArray(Tables["cards"].Values.Where(c => (int)c["UserId"] == userId));
+                return new JArray(tables["cards"].Values.Where(c => (int)c["UserId"] == userId));
             }
             if (Is("POST sites/processData"))
             {
@@ -275,44 +287,44 @@ namespace CloudApi
             int id = ++lastIds[table];
             record["ObjectID"] = id;
             record["WasDeleted"] = false;
-            Tables[table][id] = record;
+            tables[table][id] = record;
             return id;
         }
 
         private int Find(string table, string id)
         {
-            if (int.TryParse(id, out int key) && Tables[table].ContainsKey(key)) return key;
+            if (int.TryParse(id, out int key) && tables[table].ContainsKey(key)) return key;
             throw new KeyNotFoundException(table + " " + id);
         }
 
         private void Unlink(string table, Func<JObject, bool> which)
         {
-            foreach (int id in Tables[table].Values.Where(which).Select(l => (int)l["ObjectID"]).ToList()) Tables[table].Remove(id);
+            foreach (int id in tables[table].Values.Where(which).Select(l => (int)l["ObjectID"]).ToList()) tables[table].Remove(id);
         }
 
         private void RemoveCard(int cardId)
         {
             Unlink("cardstounits", l => (int)l["CardId"] == cardId);
-            Tables["cards"].Remove(cardId);
+            tables["cards"].Remove(cardId);
         }
 
         private void GiveCard(int userId, long cardNumber)
         {
-            if (!Tables["cards"].Values.Any(c => (int)c["UserId"] == userId && (long)c["CardNumber"] == cardNumber))
+            if (!tables["cards"].Values.Any(c => (int)c["UserId"] == userId && (long)c["CardNumber"] == cardNumber))
                 Add("cards", new JObject { ["CardNumber"] = cardNumber, ["UserId"] = userId, ["CardName"] = "", ["CardDescription"] = "", ["IsPermanent"] = true });
         }
 
         // Takes the fields of clsUserExtended or clsUser that the body holds.
         private void EditUser(int userId, JObject b)
         {
-            var user = Tables["users"][userId];
+            var user = tables["users"][userId];
             foreach (string name in new[] { "FirstName", "LastName", "HomePhone", "MobilePhone", "WorkPhone", "EmailAddress", "PayXpressEligible", "EasyCodeEligible", "IsSuspended" })
                 if (b[name] != null) user[name] = b[name];
             if (b["Suspended"] != null) user["IsSuspended"] = b["Suspended"];
             user["UserName"] = user["FirstName"] + " " + user["LastName"];
             if (b["AccessCode"] != null) GiveCard(userId, (long)b["AccessCode"]);
-            var level = Tables["accesslevels"].Values.FirstOrDefault(l => b["TimeZone"] != null && (int)l["InterfaceZone"] == (int)b["TimeZone"]);
-            if (level != null && !Tables["userstoaccesslevels"].Values.Any(l => (int)l["UserId"] == userId && (int)l["AccessLevelId"] == (int)level["ObjectID"]))
+            var level = tables["accesslevels"].Values.FirstOrDefault(l => b["TimeZone"] != null && (int)l["InterfaceZone"] == (int)b["TimeZone"]);
+            if (level != null && !tables["userstoaccesslevels"].Values.Any(l => (int)l["UserId"] == userId && (int)l["AccessLevelId"] == (int)level["ObjectID"]))
                 Add("userstoaccesslevels", new JObject { ["UserId"] = userId, ["AccessLevelId"] = level["ObjectID"] });
         }
     }

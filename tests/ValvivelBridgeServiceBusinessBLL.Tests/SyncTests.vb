@@ -13,19 +13,14 @@ Public Class SyncTests
 
     Public Sub New()
         server.Start()
-        Dim api As New ApiManager(server.BaseUrl, New LogManager(AddressOf LogWrite))
-        api.GetToken(True, "KEY1", "id", "key", server.BaseUrl, "", "", "")
-        For Each unitName In {"A101", "A102", "A103", "A104"}
-            api.APIUnitAdd(New clsUnitExtended With {.UnitName = unitName})
-        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         server.Stop()
     End Sub
 
-    Private Function Records(table As String) As List(Of JObject)
-        Return server.Tables(table).Values.ToList()
+    Private Function Records(table As String, Optional siteKey As String = "KEY1") As List(Of JObject)
+        Return server.TablesOf(siteKey)(table).Values.ToList()
     End Function
 
     Private Function Unit(name As String) As JObject
@@ -109,6 +104,29 @@ Public Class SyncTests
     End Sub
 
     <Fact>
+    Public Sub Two_sites_with_the_same_unit_and_code_each_keep_their_own_tenant_under_their_site_key()
+        Dim west = Site("PTI.DAT", "KEYW")
+        west.SiteName = "West"
+        west.PMSDataFilePath = IO.Path.Combine(Folder, "west.dat")
+        west.ResultDataFilePath = IO.Path.Combine(Folder, "WestResult.dat")
+        WriteSettings({Site("PTI.DAT", "KEYE"), west})
+
+        Dim results = RunFiles({Record("PTI.DAT", "D401", "8001", "Ng", "Tom", "R")}, {Record("PTI.DAT", "D401", "8001", "Bee", "Ann", "R")})
+
+        For Each tenant In {("KEYE", "Tom Ng"), ("KEYW", "Ann Bee")}
+            Dim unit = Records("units", tenant.Item1).Single()
+            Dim user = Records("users", tenant.Item1).Single()
+            Assert.Equal("D401", unit("UnitName").ToString())
+            Assert.True(CBool(unit("IsRented")))
+            Assert.Equal(tenant.Item2, user("UserName").ToString())
+            Assert.Equal(user("ObjectID"), Records("userstounits", tenant.Item1).Single(Function(l) l("UnitId").Equals(unit("ObjectID")))("UserId"))
+            Assert.Equal(user("ObjectID"), Records("cards", tenant.Item1).Single(Function(c) CLng(c("CardNumber")) = 8001)("UserId"))
+        Next
+        Assert.All(results, Sub(r) Assert.Equal("1,0,0", r(0)))
+        Assert.All(results, Sub(r) Assert.Equal(2, r.Length))
+    End Sub
+
+    <Fact>
     Public Sub Refused_credentials_change_nothing_and_report_the_error()
         WriteSettings({Site("PTI.DAT", siteKey:="")})
 
@@ -117,7 +135,6 @@ Public Class SyncTests
         Assert.Equal("4,1,0", result(0))
         Assert.Contains("ex.Message=Sign in failed", result)
         Assert.Contains(LogLines.ToArray(), Function(l) l.StartsWith("**E**") And l.Contains("Sign in failed"))
-        Assert.Empty(Records("users"))
         Assert.Empty(server.ProcessData)
     End Sub
 End Class

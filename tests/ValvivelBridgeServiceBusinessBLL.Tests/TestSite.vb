@@ -67,26 +67,32 @@ Public Module TestSite
         FileParser.LoadAppConfig(logFileName, statusList, processors, Sub(i, name, value, increment) Return, AddressOf LogWrite)
     End Sub
 
-    ''' <summary>
-    ''' Loads the settings, starts the site's processor as the service does, drops the export file in
-    ''' place and waits for the result file. Returns the result file's lines.
-    ''' </summary>
     Public Function RunFile(lines As IEnumerable(Of String)) As String()
+        Return RunFiles(lines).Single()
+    End Function
+
+    ''' <summary>
+    ''' Loads the settings, starts each site's processor as the service does, drops each site's export
+    ''' file in place and waits for the result files. Returns each result file's lines.
+    ''' </summary>
+    Public Function RunFiles(ParamArray files As IEnumerable(Of String)()) As String()()
         Dim processors As New List(Of SitePMSDataProcessor)
         LoadSites(New List(Of clsAppStatusSite), processors)
-        Dim p = processors.Single()
-        Dim resultPath = p.ResultDataFilePath
-        File.Delete(resultPath)
-        p.StartTask()
-        File.WriteAllLines(p.PMSDataFilePath & ".tmp", lines)
-        File.Move(p.PMSDataFilePath & ".tmp", p.PMSDataFilePath)
+        Assert.Equal(files.Length, processors.Count)
+        For i = 0 To processors.Count - 1
+            Dim p = processors(i)
+            File.Delete(p.ResultDataFilePath)
+            p.StartTask()
+            File.WriteAllLines(p.PMSDataFilePath & ".tmp", files(i))
+            File.Move(p.PMSDataFilePath & ".tmp", p.PMSDataFilePath)
+        Next
         Dim deadline = Now.AddSeconds(60)
-        While Not File.Exists(resultPath) Or File.Exists(p.PMSDataFilePath & ".proc") Or File.Exists(p.PMSDataFilePath)
+        While processors.Any(Function(p) Not File.Exists(p.ResultDataFilePath) Or File.Exists(p.PMSDataFilePath & ".proc") Or File.Exists(p.PMSDataFilePath))
             Assert.True(Now < deadline, "the export file was not processed")
             Threading.Thread.Sleep(200)
         End While
-        p.CancelTask = True
+        processors.ForEach(Sub(p) p.CancelTask = True)
         Threading.Thread.Sleep(1500)
-        Return File.ReadAllLines(resultPath)
+        Return processors.Select(Function(p) File.ReadAllLines(p.ResultDataFilePath)).ToArray()
     End Function
 End Module
