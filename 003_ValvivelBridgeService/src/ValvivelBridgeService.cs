@@ -77,6 +77,12 @@ namespace ValvivelBridgeService
         private void AppConfigChanged(object sender)
         {
             var IsProcessorRunning = AppStatusSiteList.Any(s => !string.Equals(s.State, "Idle"));
+            if (IsProcessorRunning)
+            {
+                // A site is busy: LogWrite reloads at a later PROCESS_COMPLETE.
+                IsAppConfigChanged = true;
+                return;
+            }
 
             // This blocks the calling thread for one second before reloading.
             Thread.Sleep(1000);
@@ -132,12 +138,12 @@ namespace ValvivelBridgeService
             // a pending configuration reload may run.
             if (logstr.Contains("PROCESS_COMPLETE"))
             {
-                // The reload waits until no site is in the "Starting Data Synchronization" state.
+                // The reload waits until every site is "Idle", so no site's run is cancelled.
                 // The flag is cleared before reloading so the reload is applied only once.
                 if (IsAppConfigChanged)
                 {
-                    var any_starting_data_sync = AppStatusSiteList.Any(s => string.Equals(s.State, "Starting Data Synchronization"));
-                    if (!any_starting_data_sync)
+                    var any_site_busy = AppStatusSiteList.Any(s => !string.Equals(s.State, "Idle"));
+                    if (!any_site_busy)
                     {
                         IsAppConfigChanged = false;
                         Thread.Sleep(1000);
@@ -150,7 +156,7 @@ namespace ValvivelBridgeService
             else
             {
                 // The timestamp is in UTC.
-                string str = string.Concat(DateTime.UtcNow.ToString("yyyy/MM/dd hh:mm:ss"), ",", TypeStr, ",", logstr);
+                string str = string.Concat(DateTime.UtcNow.ToString("yyyy/MM/dd HH:mm:ss"), ",", TypeStr, ",", logstr);
                 WriteToFile(str);
 
                 if (!logToFileOnly && ValvivelBridgeWcfService.ValvivelBridgeWcfService.Callback != null)
@@ -194,10 +200,11 @@ namespace ValvivelBridgeService
 
                         try
                         {
+                            pi.SetValue(Site, NewValue);
                             if (ValvivelBridgeWcfService.ValvivelBridgeWcfService.Callback != null)
                             {
-                                // Until the client has a status list, the whole list is sent and
-                                // this change is not stored on the site.
+                                // Until the client has a status list, the whole list, this change
+                                // included, is sent.
                                 if (ValvivelBridgeWcfService.ValvivelBridgeWcfService.StatusListNotInitiated)
                                 {
                                     ValvivelBridgeWcfService.AppStatusSite[] TSites = AppStatusSiteList.Select(s => new ValvivelBridgeWcfService.AppStatusSite()
@@ -213,11 +220,9 @@ namespace ValvivelBridgeService
                                 }
                                 else
                                 {
-                                    // The value is stored and pushed only when it differs and a
-                                    // client is connected.
+                                    // The value is pushed only when it differs.
                                     if (!object.Equals(oldV, NewValue))
                                     {
-                                        pi.SetValue(Site, NewValue);
                                         ValvivelBridgeWcfService.ValvivelBridgeWcfService.Callback.UpdateStatusSite(Index, PropertyName, NewValue, Increment);
                                     }
                                 }
@@ -236,19 +241,23 @@ namespace ValvivelBridgeService
         {
             LogWrite("**I**", "Service Load App Configuration");
 
-            // cancel current tasks
-            SiteProcessorList.ForEach(sp => sp.CancelTask = true);
-
-            AppStatusSiteList.Clear();
-            SiteProcessorList.Clear();
-            // FileParser fills both lists and sets LogFileName by reference.
-            FileParser.LoadAppConfig(ref LogFileName, AppStatusSiteList, SiteProcessorList, UpdateAppStatusSiteList, LogWrite);
-
-            // start restarted/new tasks
-            if (AppStatusSiteList.Count > 0)
+            // The lists are changed under the lock that processors take to update a site.
+            lock (_object)
             {
-                // Processors are started only when at least one site was loaded.
-                SiteProcessorList.ForEach(sp => sp.StartTask());
+                // cancel current tasks
+                SiteProcessorList.ForEach(sp => sp.CancelTask = true);
+
+                AppStatusSiteList.Clear();
+                SiteProcessorList.Clear();
+                // FileParser fills both lists and sets LogFileName by reference.
+                FileParser.LoadAppConfig(ref LogFileName, AppStatusSiteList, SiteProcessorList, UpdateAppStatusSiteList, LogWrite);
+
+                // start restarted/new tasks
+                if (AppStatusSiteList.Count > 0)
+                {
+                    // Processors are started only when at least one site was loaded.
+                    SiteProcessorList.ForEach(sp => sp.StartTask());
+                }
             }
         }
 

@@ -54,7 +54,7 @@ Public Class ApiManager
             Dim archiveData1 As Byte() = System.Text.Encoding.UTF8.GetBytes(SiteCode1 & ":" & SiteUsername1 & ":" & SitePassword1)
             Dim byte64encoded1 As String = Convert.ToBase64String(archiveData1)
 
-            MyRequData = "grant_type=client_credentials" & "&site_key=" & SiteKey1 & "&oper_token=" & byte64encoded1
+            MyRequData = "grant_type=client_credentials" & "&site_key=" & SiteKey1 & "&oper_token=" & Uri.EscapeDataString(byte64encoded1)
         End If
 
         request.Headers.Add("Authorization: Basic " & byte64encoded)
@@ -137,6 +137,7 @@ Public Class ApiManager
         Catch ex As WebException
             Dim sTempErr As String
             sTempErr = ex.Message
+            ex.Response?.Close()
             LogManager.LogError("ex.Message=" & ex.Message)
             Return ""
         End Try
@@ -1211,8 +1212,10 @@ Public Class ApiManager
             End Using
         Catch ex As WebException
             ' The response's status is turned into its number and then stored as text. So a 400
-            ' reply gives "400", which the callers compare against.
-            Err_Number = CType(CType(ex.Response, HttpWebResponse).StatusCode, Integer)
+            ' reply gives "400", which the callers compare against. The error response is closed.
+            Using ex.Response
+                Err_Number = CType(CType(ex.Response, HttpWebResponse).StatusCode, Integer)
+            End Using
             Return New List(Of String) From {HTTPResults, Err_Number}
         End Try
         ' On success Err_Number is still "". A caller that gets an empty body with an empty code

@@ -27,7 +27,8 @@ Public Class clsAppConfigSite
     Public Property AllowMultipleCodesOnUnit As Boolean
     Public Property EasyCodeOption As String
     Public Property EnableAddingUnits As Boolean
-    Public Property EnableVacateConflictedTenants As Boolean
+    ' On unless the settings file turns it off; the window writes no such key.
+    Public Property EnableVacateConflictedTenants As Boolean = True
 
 End Class
 

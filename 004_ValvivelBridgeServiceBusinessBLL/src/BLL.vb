@@ -3,6 +3,7 @@
 ''' property changes which key it reads.
 ''' </summary>
 Public Class clsRequestError
+    <Newtonsoft.Json.JsonProperty("error")>
     Public Property strError As String
     Public Property error_description As String
 End Class

@@ -10,16 +10,22 @@ Public Module EncryptionHelper
         Dim cryptoText As Byte() = Convert.FromBase64String(text)
         Dim desAlg As SymmetricAlgorithm = DES.Create()
         Dim bytDecrypted As Byte() = Nothing
+        Dim length As Integer = 0
         Using ms = New MemoryStream(cryptoText)
             Dim pdb As PasswordDeriveBytes = New PasswordDeriveBytes(INIT_VECTOR, Nothing)
             Dim encryptor As ICryptoTransform = desAlg.CreateDecryptor(pdb.GetBytes(8), Encoding.UTF8.GetBytes(INIT_VECTOR))
             Using cs = New CryptoStream(ms, encryptor, CryptoStreamMode.Read)
+                ' The plain text is shorter than its padded cipher text; reads until the stream ends.
                 ReDim bytDecrypted(0 To cryptoText.Length - 1)
-                cs.Read(bytDecrypted, 0, cryptoText.Length)
+                Dim read As Integer
+                Do
+                    read = cs.Read(bytDecrypted, length, cryptoText.Length - length)
+                    length += read
+                Loop While read > 0
                 cs.Close()
             End Using
             ms.Close()
         End Using
-        Return Encoding.ASCII.GetString(bytDecrypted)
+        Return Encoding.UTF8.GetString(bytDecrypted, 0, length)
     End Function
 End Module

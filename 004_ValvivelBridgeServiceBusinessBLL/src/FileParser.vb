@@ -62,7 +62,7 @@ Public Module FileParser
                 p.AllowMultipleCodesOnUnit = site.AllowMultipleCodesOnUnit
                 p.EasyCodeOption = site.EasyCodeOption
                 p.EnableAddingUnits = site.EnableAddingUnits
-                p.EnableVacateConflictedTenants = True
+                p.EnableVacateConflictedTenants = site.EnableVacateConflictedTenants
                 p.APISiteURL = If(ConfigurationManager.AppSettings("APISiteURL"), p.APISiteURL)
                 p.StatusListIndex = j
                 SiteProcessorList.Add(p)

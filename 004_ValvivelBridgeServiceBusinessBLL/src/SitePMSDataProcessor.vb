@@ -236,7 +236,7 @@ Partial Public Class SitePMSDataProcessor
                     End If
                 End If
             End If
-            If Item.UserInfo.ObjectID = 0 And Item.CardInfo.UserId > 0 Then
+            If Item.UserInfo.ObjectID <= 0 And Item.CardInfo.UserId > 0 Then
                 Dim result As Integer = GetUserToUnitObjectID(Item.UnitInfo.ObjectID, Item.CardInfo.UserId)
                 If result >= 0 Then
                     Item.UserInfo.ObjectID = Item.CardInfo.UserId
@@ -518,16 +518,16 @@ Partial Public Class SitePMSDataProcessor
         If Item.UserNumber > 1 Then
             responseCode = ApiManager.APIUnitAddSecondaryUserID(Item.UnitInfo.ObjectID, Item.UserInfo.ObjectID)
             If responseCode < 0 Then Return responseCode
-            SuspendUser(Item.UserInfo)
+            responseCode = SuspendUser(Item.UserInfo)
             If responseCode < 0 Then Return responseCode
             responseCode = AssignCardToUnit(Item.CardInfo.ObjectID, Item.UnitInfo.ObjectID)
             If responseCode < 0 Then Return responseCode
         Else
             responseCode = RentUnit(Item.UnitInfo, Item.UserInfo, Item.CardInfo)
             If responseCode < 0 Then Return responseCode
-            SuspendUnit(Item.UnitInfo)
+            responseCode = SuspendUnit(Item.UnitInfo)
             If responseCode < 0 Then Return responseCode
-            SuspendUser(Item.UserInfo)
+            responseCode = SuspendUser(Item.UserInfo)
             If responseCode < 0 Then Return responseCode
             responseCode = AssignCardToUnit(Item.CardInfo.ObjectID, Item.UnitInfo.ObjectID)
             If responseCode < 0 Then Return responseCode
@@ -912,7 +912,12 @@ Partial Public Class SitePMSDataProcessor
         For Each thisItem As clsUserElements In UserList
             If Not thisItem.WasDeleted Then
                 If thisItem.ObjectID = UserInfo.ObjectID Then
-                    thisItem = UserInfo
+                    ' The cached user takes what the update sent.
+                    thisItem.FirstName = UserInfo.FirstName
+                    thisItem.LastName = UserInfo.LastName
+                    thisItem.HomePhone = UserInfo.HomePhone
+                    thisItem.EasyCodeEligible = UserInfo.EasyCodeEligible
+                    thisItem.IsSuspended = UserInfo.IsSuspended
                     Return 0
                 End If
             End If
@@ -1107,7 +1112,7 @@ Partial Public Class SitePMSDataProcessor
             'scan for invalid characters for upper ascii and lower ascii, includes a check for the " for now
             For count = 0 To vReturnValue.Length - 1
 
-                If Convert.ToByte(vReturnValue(count)) < 32 Or vReturnValue(count) = """" Or (Convert.ToByte(vReturnValue(count)) > 126 And Convert.ToByte(vReturnValue(count)) <= 255) Then
+                If AscW(vReturnValue(count)) < 32 Or vReturnValue(count) = """" Or AscW(vReturnValue(count)) > 126 Then
                     scrub = scrub.Replace(vReturnValue(count), " ")
                 End If
             Next count
@@ -1219,7 +1224,7 @@ Partial Public Class SitePMSDataProcessor
             End If
             datRec.TenantPhoneNumber = datRec.UserInfo.HomePhone
 
-            datRec.CardInfo.CardNumber = Convert.ToInt64(xtAccessCode)
+            datRec.CardInfo.CardNumber = If(xtAccessCode = "", 0, Convert.ToInt64(xtAccessCode))
 
             datRec.ExpirationDate = New DateTime(2035, 12, 31)
 
@@ -1355,7 +1360,7 @@ Partial Public Class SitePMSDataProcessor
                         If Not pdataItem.PayXpressEasyCodeFlag = "" Then
                             Dim clearFlag = Convert.ToInt16(pdataItem.PayXpressEasyCodeFlag)
                             If (clearFlag And 1) <> 0 Then pdataItem.UserInfo.EasyCodeEligible = True
-                            If (clearFlag And 2) <> 0 Then pdataItem.UserInfo.EasyCodeEligible = True
+                            If (clearFlag And 2) <> 0 Then pdataItem.UserInfo.PayXpressEligible = True
                         End If
                         If EasyCodeOption = "AllEnabled" Then
                             pdataItem.UserInfo.EasyCodeEligible = True
@@ -1371,7 +1376,7 @@ Partial Public Class SitePMSDataProcessor
                         Else
                             If pdataItem.UnitInfo.UnitName.Length > 1 Then
                                 Dim lastChar As Char = pdataItem.UnitInfo.UnitName(pdataItem.UnitInfo.UnitName.Length - 1).ToString
-                                If Char.IsLetter(lastChar) And (New Char() {"q", "r", "s", "t", "u", "v", "w", "x", "y", "z"}).Contains(lastChar) Then
+                                If Char.IsLetter(lastChar) And (New Char() {"Q", "R", "S", "T", "U", "V", "W", "X", "Y", "Z"}).Contains(lastChar) Then
                                     If lastChar >= "Q"c And lastChar <= "Z"c Then
                                         pdataItem.UserNumber = 90 - Asc(lastChar) + 2
                                         pdataItem.UnitInfo.UnitName = pdataItem.UnitInfo.UnitName.Substring(0, pdataItem.UnitInfo.UnitName.Length - 1)

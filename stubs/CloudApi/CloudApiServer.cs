@@ -124,11 +124,11 @@ namespace CloudApi
 
             if (Is("POST authtoken"))
             {
-                var form = body.Split('&').Select(p => p.Split('=')).ToDictionary(p => p[0], p => p.Length > 1 ? p[1] : "");
-                if (!auth.StartsWith("Basic ") || !form.ContainsKey("site_key") || form["site_key"] == "")
+                var form = body.Split('&').Select(p => p.Split(new[] { '=' }, 2)).ToDictionary(p => WebUtility.UrlDecode(p[0]), p => p.Length > 1 ? WebUtility.UrlDecode(p[1]) : "");
+                if (!auth.StartsWith("Basic ") || !form.ContainsKey("site_key") || form["site_key"] == "" || (form.ContainsKey("oper_token") && !IsOperatorToken(form["oper_token"])))
                 {
                     status = 401;
-                    return new JObject { ["error"] = "invalid_client", ["error_description"] = "Missing client credentials or site key" };
+                    return new JObject { ["error"] = "invalid_client", ["error_description"] = "Missing client credentials, site key or operator token" };
                 }
                 string token = Guid.NewGuid().ToString("N");
                 tokens[token] = form["site_key"];
@@ -280,6 +280,13 @@ namespace CloudApi
             }
             status = 404;
             return new JObject { ["error"] = "not_found", ["error_description"] = method + " " + string.Join("/", path) };
+        }
+
+        // An operator token is "SiteCode:Username:Password" in Base64.
+        private static bool IsOperatorToken(string token)
+        {
+            try { return Encoding.UTF8.GetString(Convert.FromBase64String(token)).Split(':').Length >= 3; }
+            catch (FormatException) { return false; }
         }
 
         private int Add(string table, JObject record)

@@ -123,6 +123,39 @@ namespace ValvivelBridge.Tests
         }
 
         [Fact]
+        public void With_no_window_connected_the_service_keeps_each_status_change_of_a_site()
+        {
+            TestSettings.Save(TestSettings.Site("North"));
+            Call("OnStart", new object[] { new string[0] });
+
+            string line = " A101  1111      010000000000000Smith, John         5551234567\t0\t01";
+            File.WriteAllLines(Processors[0].PMSDataFilePath, new[] { line, line.Replace("A101", "A102") });
+            WaitFor(() => service.AppStatusSiteList[0].RecordCount == 2 && service.AppStatusSiteList[0].State == "Idle", "the file's status changes");
+
+            Assert.Equal(2, service.AppStatusSiteList[0].ErrorCount);
+            Assert.NotEqual(default(DateTime), service.AppStatusSiteList[0].LastProcessTime);
+        }
+
+        [Fact]
+        public void NotifyAppConfigChanged_while_a_site_is_busy_reloads_at_a_PROCESS_COMPLETE_once_every_site_is_idle()
+        {
+            TestSettings.Save(TestSettings.Site("North"));
+            Call("OnStart", new object[] { new string[0] });
+            Processors.ForEach(p => p.CancelTask = true);
+            Thread.Sleep(1500);
+            service.UpdateAppStatusSiteList(0, "State", "Processing 1 of 2 Records");
+
+            TestSettings.Save(TestSettings.Site("North"), TestSettings.Site("South"));
+            ((ValvivelBridgeWcfService.ValvivelBridgeWcfService)Host.SingletonInstance).NotifyAppConfigChanged();
+            service.LogWrite("**I**", "1001,DoWorkTask,PROCESS_COMPLETE");
+            Assert.Single(Processors);
+
+            service.UpdateAppStatusSiteList(0, "State", "Idle");
+            service.LogWrite("**I**", "1001,DoWorkTask,PROCESS_COMPLETE");
+            Assert.Equal(2, Processors.Count);
+        }
+
+        [Fact]
         public void NotifyAppConfigChanged_reloads_the_settings_and_sends_the_new_status_list()
         {
             TestSettings.Save(TestSettings.Site("North"));
@@ -144,6 +177,8 @@ namespace ValvivelBridge.Tests
         {
             TestSettings.Save(TestSettings.Site("North"));
             Call("OnStart", new object[] { new string[0] });
+            // Mono's host, closed before its listener has begun to accept, waits out the close timeout.
+            Thread.Sleep(500);
 
             Call("OnStop");
 

@@ -80,7 +80,7 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub A_second_file_vacates_a_unit_renames_a_tenant_and_refuses_a_code_of_another_user()
+    Public Sub A_second_file_vacates_a_unit_renames_a_tenant_takes_a_trailing_Z_as_user_2_and_refuses_a_code_of_another_user()
         WriteSettings({Site("PTI.DAT")})
         RunFile(FirstFile("PTI.DAT"))
         Dim janeId = User("Jane Doe")("ObjectID")
@@ -88,7 +88,7 @@ Public Class SyncTests
         Dim result = RunFile({
             Record("PTI.DAT", "A101", "", "", "", "V"),
             Record("PTI.DAT", "A102", "2222", "Poe", "Jane", "S"),
-            Record("PTI.DAT", "A102", "3333", "Roe", "Max", "R", 2),
+            Record("PTI.DAT", "A102Z", "3333", "Roe", "Max", "R"),
             Record("PTI.DAT", "A103", "", "", "", "V"),
             Record("PTI.DAT", "A104", "2222", "Brown", "Bob", "R")})
 
@@ -97,6 +97,8 @@ Public Class SyncTests
         Assert.Null(CardOf(1111))
         Assert.Equal(janeId, User("Jane Poe")("ObjectID"))
         Assert.Equal(1, UserNumberOn("A102", "Jane Poe"))
+        Assert.Equal(2, UserNumberOn("A102", "Max Roe"))
+        Assert.DoesNotContain(Records("units"), Function(u) u("UnitName").ToString() = "A102Z")
         Assert.Null(User("Bob Brown"))
         Assert.False(CBool(Unit("A104")("IsRented")))
         Assert.Equal("5,1,5", result(0))

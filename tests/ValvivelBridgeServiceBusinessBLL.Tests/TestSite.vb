@@ -22,7 +22,7 @@ Public Module TestSite
         For Each oldFile In Directory.GetFiles(Folder)
             File.Delete(oldFile)
         Next
-        Dim plain = Encoding.ASCII.GetBytes(JsonConvert.SerializeObject(New With {.LogFileName = "bridge.log", .SiteList = sites}))
+        Dim plain = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(New With {.LogFileName = "bridge.log", .SiteList = sites}))
         Dim key = New PasswordDeriveBytes(EncryptionHelper.INIT_VECTOR, Nothing).GetBytes(8)
         Using ms As New MemoryStream()
             Using cs As New CryptoStream(ms, DES.Create().CreateEncryptor(key, Encoding.UTF8.GetBytes(EncryptionHelper.INIT_VECTOR)), CryptoStreamMode.Write)
@@ -32,8 +32,9 @@ Public Module TestSite
         End Using
     End Sub
 
+    ''' <summary>A site whose operator token ("1001:admin:secret>" in Base64) holds a "+".</summary>
     Public Function Site(format As String, Optional siteKey As String = "KEY1") As Object
-        Return New With {.SiteName = "Main Street", .SiteKey = siteKey, .SiteCode = "1001", .SiteUsername = "admin", .SitePassword = "secret",
+        Return New With {.SiteName = "Main Street", .SiteKey = siteKey, .SiteCode = "1001", .SiteUsername = "admin", .SitePassword = "secret>",
                          .FileFormatType = format, .PMSDataFilePath = Path.Combine(Folder, "pti.dat"), .ResultDataFilePath = Path.Combine(Folder, "Result.dat"),
                          .SuspendUserOnlyAfterAllUnitsSuspended = True, .EnableAddingUnits = True}
     End Function
@@ -48,7 +49,7 @@ Public Module TestSite
             Case "DIGIGATE.FIL"
                 Dim line = New String(" "c, 232).ToCharArray()
                 Dim Put = Sub(at As Integer, text As String) text.CopyTo(0, line, at, text.Length)
-                Put(0, unit) : Put(6, If(card = "", "0", card)) : Put(16, lastName) : Put(35, firstName) : Put(133, "5551234567") : Put(213, "01")
+                Put(0, unit) : Put(6, card) : Put(16, lastName) : Put(35, firstName) : Put(133, "5551234567") : Put(213, "01")
                 Put(229, If(status = "S", "2", If(status = "R", "1", "0")))
                 Return New String(line)
             Case Else

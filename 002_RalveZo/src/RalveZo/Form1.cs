@@ -187,7 +187,14 @@ namespace RalveZo
         private void btnSave_Click(object sender, EventArgs e)
         {
             dgvSite.EndEdit();
-            ConfigurationHelper.Save(appConfig, ConfigSaved);
+            try
+            {
+                ConfigurationHelper.Save(appConfig, ConfigSaved);
+            }
+            catch (Exception ex)
+            {
+                AppendLog("**E**", "The settings were not saved: " + ex.Message);
+            }
         }
 
         private void ConfigSaved()

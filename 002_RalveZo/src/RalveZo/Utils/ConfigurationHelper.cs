@@ -96,6 +96,7 @@ namespace RalveZo.Utils
             } catch (Exception e)
             {
                 Console.WriteLine(e);
+                throw;
             }
         }
 

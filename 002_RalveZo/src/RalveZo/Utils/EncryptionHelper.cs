@@ -12,7 +12,7 @@ namespace RalveZo.Utils
  
         public static string Encrypt(this string text)
         {
-            byte[] plainBytes = Encoding.ASCII.GetBytes(text);
+            byte[] plainBytes = Encoding.UTF8.GetBytes(text);
  
             SymmetricAlgorithm symmetricAlgorithm = DES.Create();
             byte[] byt;
@@ -40,6 +40,7 @@ namespace RalveZo.Utils
  
             SymmetricAlgorithm symmetricAlgorithm = DES.Create();
             byte[] byt;
+            int length = 0;
             using (MemoryStream memoryStream = new MemoryStream(cipheredText))
             {
                 PasswordDeriveBytes passwordDerivedKey = new PasswordDeriveBytes(PASSPHRASE, null);
@@ -47,13 +48,14 @@ namespace RalveZo.Utils
  
                 using (CryptoStream cryptoStream = new CryptoStream(memoryStream, decryptor, CryptoStreamMode.Read))
                 {
+                    // The plain text is shorter than its padded cipher text; reads until the stream ends.
                     byt = new byte[cipheredText.Length];
-                    cryptoStream.Read(byt, 0, cipheredText.Length);
+                    for (int read; (read = cryptoStream.Read(byt, length, byt.Length - length)) > 0;) length += read;
                     cryptoStream.Close();
                 }
                 memoryStream.Close();
             }
-            return Encoding.ASCII.GetString(byt);
+            return Encoding.UTF8.GetString(byt, 0, length);
         }
     }
 }
