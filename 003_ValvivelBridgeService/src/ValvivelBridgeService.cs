@@ -42,6 +42,9 @@ namespace ValvivelBridgeService
             }
         }
 
+        // A site is busy while its state is anything but "Idle"; a settings reload waits for none to be.
+        private bool IsProcessorRunning => AppStatusSiteList.Any(s => !string.Equals(s.State, "Idle"));
+
         public ValvivelBridgeService()
         {
             InitializeComponent();
@@ -76,7 +79,6 @@ namespace ValvivelBridgeService
 
         private void AppConfigChanged(object sender)
         {
-            var IsProcessorRunning = AppStatusSiteList.Any(s => !string.Equals(s.State, "Idle"));
             if (IsProcessorRunning)
             {
                 // A site is busy: LogWrite reloads at a later PROCESS_COMPLETE.
@@ -142,8 +144,7 @@ namespace ValvivelBridgeService
                 // The flag is cleared before reloading so the reload is applied only once.
                 if (IsAppConfigChanged)
                 {
-                    var any_site_busy = AppStatusSiteList.Any(s => !string.Equals(s.State, "Idle"));
-                    if (!any_site_busy)
+                    if (!IsProcessorRunning)
                     {
                         IsAppConfigChanged = false;
                         Thread.Sleep(1000);
