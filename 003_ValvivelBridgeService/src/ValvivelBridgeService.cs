@@ -174,7 +174,7 @@ namespace ValvivelBridgeService
             }
         }
 
-        static readonly object _object = new object();
+        static readonly object AppStatusSiteListLocker = new object();
         /// <summary>
         /// Updates one property of one site by name and forwards the change to the monitoring
         /// client. An out-of-range index or an unknown property name is ignored.
@@ -182,7 +182,7 @@ namespace ValvivelBridgeService
         public void UpdateAppStatusSiteList(int Index, string PropertyName, object NewValue, bool Increment = false)
         {
             // This lock is static, so it is shared by every service instance.
-            lock (_object)
+            lock (AppStatusSiteListLocker)
             {
                 if ((Index >= 0 && Index < AppStatusSiteList.Count))
                 {
@@ -243,7 +243,7 @@ namespace ValvivelBridgeService
             LogWrite("**I**", "Service Load App Configuration");
 
             // The lists are changed under the lock that processors take to update a site.
-            lock (_object)
+            lock (AppStatusSiteListLocker)
             {
                 // cancel current tasks
                 SiteProcessorList.ForEach(sp => sp.CancelTask = true);

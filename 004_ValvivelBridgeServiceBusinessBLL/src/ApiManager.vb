@@ -31,30 +31,30 @@ Public Class ApiManager
     ''' reply, and -3 when sending the request fails. On any failure the previous token and expiry
     ''' stay as they were.
     ''' </summary>
-    Public Function GetToken(ByVal SiteKeyOnly As Boolean, ByVal SiteKey1 As String, ByVal ClientID1 As String, ByVal APIKey1 As String, ByVal APISiteURL1 As String, ByVal SiteCode1 As String, ByVal SiteUsername1 As String, ByVal SitePassword1 As String) As Integer
-        Dim TokenURL2 As String
-        TokenURL2 = APISiteURL1 & "/v2/authtoken"
+    Public Function GetToken(ByVal SiteKeyOnly As Boolean, ByVal SiteKey As String, ByVal ClientID As String, ByVal APIKey As String, ByVal BaseURL As String, ByVal SiteCode As String, ByVal SiteUsername As String, ByVal SitePassword As String) As Integer
+        Dim TokenURL As String
+        TokenURL = BaseURL & "/v2/authtoken"
         ' The Basic header carries the UTF-8 text "ClientID:APIKey" in Base64. For example, client
         ' "abc" with key "123" gives "YWJjOjEyMw==".
-        Dim archiveData As Byte() = System.Text.Encoding.UTF8.GetBytes(ClientID1 & ":" & APIKey1)
+        Dim archiveData As Byte() = System.Text.Encoding.UTF8.GetBytes(ClientID & ":" & APIKey)
         Dim byte64encoded As String = Convert.ToBase64String(archiveData)
         Dim request As HttpWebRequest
-        request = WebRequest.Create(TokenURL2)
+        request = WebRequest.Create(TokenURL)
         request.UserAgent = "BridgeApp/1.38"
         System.Diagnostics.Debug.Print(request.Timeout)
 
         Dim MyRequData As String
         If SiteKeyOnly = True Then
-            ' SiteKey1 is placed into the form body as it is, so it must not contain "&" or "=".
-            MyRequData = "grant_type=client_credentials&site_key=" & SiteKey1
+            ' SiteKey is placed into the form body as it is, so it must not contain "&" or "=".
+            MyRequData = "grant_type=client_credentials&site_key=" & SiteKey
 
         Else
             ' For an operator login, "SiteCode:Username:Password" is Base64 encoded and sent as
             ' oper_token next to the site key.
-            Dim archiveData1 As Byte() = System.Text.Encoding.UTF8.GetBytes(SiteCode1 & ":" & SiteUsername1 & ":" & SitePassword1)
-            Dim byte64encoded1 As String = Convert.ToBase64String(archiveData1)
+            Dim operTokenData As Byte() = System.Text.Encoding.UTF8.GetBytes(SiteCode & ":" & SiteUsername & ":" & SitePassword)
+            Dim operToken As String = Convert.ToBase64String(operTokenData)
 
-            MyRequData = "grant_type=client_credentials" & "&site_key=" & SiteKey1 & "&oper_token=" & Uri.EscapeDataString(byte64encoded1)
+            MyRequData = "grant_type=client_credentials" & "&site_key=" & SiteKey & "&oper_token=" & Uri.EscapeDataString(operToken)
         End If
 
         request.Headers.Add("Authorization: Basic " & byte64encoded)
@@ -85,8 +85,8 @@ Public Class ApiManager
                         Dim readerEx As New System.IO.StreamReader(respsEx.GetResponseStream())
                         Using readerEx
                             Dim responseDataEx As String = readerEx.ReadToEnd()
-                            Dim RequestError2 = JsonConvert.DeserializeObject(Of clsRequestError)(responseDataEx)
-                            LogManager.LogError("MyError=" & RequestError2.error_description)
+                            Dim RequestError = JsonConvert.DeserializeObject(Of clsRequestError)(responseDataEx)
+                            LogManager.LogError("MyError=" & RequestError.error_description)
                             Return -CInt(CType(exi.Response, HttpWebResponse).StatusCode)
                         End Using
 
@@ -113,13 +113,13 @@ Public Class ApiManager
     ''' returns "" on an HTTP failure and Nothing when the body deserializes to nothing. Other
     ''' exceptions, such as bad JSON, reach the caller.
     ''' </summary>
-    Public Function GetEndpoints(ByVal SiteKey1 As String, ByVal ClientID1 As String, ByVal APIKey1 As String, ByVal APISiteURL1 As String) As String
-        Dim TokenURL2 As String
-        TokenURL2 = APISiteURL1 & "/v2/sites/getendpoints/" & SiteKey1
-        Dim archiveData As Byte() = System.Text.Encoding.UTF8.GetBytes(ClientID1 & ":" & APIKey1)
+    Public Function GetEndpoints(ByVal SiteKey As String, ByVal ClientID As String, ByVal APIKey As String, ByVal BaseURL As String) As String
+        Dim EndpointsURL As String
+        EndpointsURL = BaseURL & "/v2/sites/getendpoints/" & SiteKey
+        Dim archiveData As Byte() = System.Text.Encoding.UTF8.GetBytes(ClientID & ":" & APIKey)
         Dim byte64encoded As String = Convert.ToBase64String(archiveData)
 
-        Dim request As HttpWebRequest = WebRequest.Create(TokenURL2)
+        Dim request As HttpWebRequest = WebRequest.Create(EndpointsURL)
         request.UserAgent = "BridgeApp/1.38"
 
 

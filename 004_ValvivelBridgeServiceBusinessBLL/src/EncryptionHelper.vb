@@ -13,8 +13,8 @@ Public Module EncryptionHelper
         Dim length As Integer = 0
         Using ms = New MemoryStream(cryptoText)
             Dim pdb As PasswordDeriveBytes = New PasswordDeriveBytes(INIT_VECTOR, Nothing)
-            Dim encryptor As ICryptoTransform = desAlg.CreateDecryptor(pdb.GetBytes(8), Encoding.UTF8.GetBytes(INIT_VECTOR))
-            Using cs = New CryptoStream(ms, encryptor, CryptoStreamMode.Read)
+            Dim decryptor As ICryptoTransform = desAlg.CreateDecryptor(pdb.GetBytes(8), Encoding.UTF8.GetBytes(INIT_VECTOR))
+            Using cs = New CryptoStream(ms, decryptor, CryptoStreamMode.Read)
                 ' The plain text is shorter than its padded cipher text; reads until the stream ends.
                 ReDim bytDecrypted(0 To cryptoText.Length - 1)
                 Dim read As Integer

@@ -15,7 +15,7 @@ Public Module FileParser
 
         Try
 
-            Dim sFilePath As String = GetCofigFilePath()
+            Dim sFilePath As String = GetConfigFilePath()
             Dim reader As StreamReader = My.Computer.FileSystem.OpenTextFileReader(sFilePath)
             Using reader
                 Dim result = reader.ReadToEnd()
@@ -84,7 +84,7 @@ Public Module FileParser
         End Try
     End Sub
 
-    Private Function GetCofigFilePath() As String
+    Private Function GetConfigFilePath() As String
         Dim config_filepath = If(ConfigurationManager.AppSettings("ConfigFilePath"), USER_PATH)
         Dim sFilePath As String = Path.Combine(config_filepath, CONFIG_FILE_NAME)
         If sFilePath Is Nothing Or My.Computer.FileSystem.FileExists(sFilePath) = False Then

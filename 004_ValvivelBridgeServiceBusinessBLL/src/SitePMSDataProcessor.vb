@@ -537,19 +537,19 @@ Partial Public Class SitePMSDataProcessor
     End Function
 
     Private Function RemoveExtraAccessLevelsFromUser(ByVal UserId As Integer, UserInterfaceZone As Integer) As Integer
-        Dim UserTimeZone = -1
+        Dim UserAccessLevelID = -1
         'Find Required AccessLevel
         For Each thisitem As clsAccessLevelElements In AccessLevelList
             If Not thisitem.WasDeleted Then
                 If thisitem.InterfaceZone = UserInterfaceZone Then
-                    UserTimeZone = thisitem.ObjectID
+                    UserAccessLevelID = thisitem.ObjectID
                 End If
             End If
         Next
-        If UserTimeZone = -1 Then Return 0
+        If UserAccessLevelID = -1 Then Return 0
         For Each thisItem As clsUserToAccessLevelElements In UserToAccessLevelList
             If Not thisItem.WasDeleted Then
-                If thisItem.UserId = UserId And Not thisItem.AccessLevelId = UserTimeZone Then
+                If thisItem.UserId = UserId And Not thisItem.AccessLevelId = UserAccessLevelID Then
                     ApiManager.APIAccessLevelRemoveUser(thisItem.AccessLevelId, UserId)
                     thisItem.WasDeleted = True
                 End If
@@ -1246,12 +1246,12 @@ Partial Public Class SitePMSDataProcessor
         '**** Read PMS File in directory
         StatusUpdate_ProcessingState(0)
         Try
-            Dim objWriter As IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(filepath)
+            Dim objReader As IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(filepath)
             Dim lineIn As String
             Dim advancedFlags As Integer
-            While Not objWriter.EndOfStream
+            While Not objReader.EndOfStream
                 Try
-                    lineIn = objWriter.ReadLine()
+                    lineIn = objReader.ReadLine()
                     If lineIn.Length > 60 Then
                         Dim pdataItem As clsPMSDataElements = New clsPMSDataElements
                         pdataItem.PMSRawStr = lineIn
@@ -1408,7 +1408,7 @@ Partial Public Class SitePMSDataProcessor
                     LogManager.LogError($"ex.Message={ex.Message}")
                 End Try
             End While
-            objWriter.Close()
+            objReader.Close()
         Catch ex As Exception
             LogManager.LogError($"ex.Message={ex.Message}")
         End Try

@@ -90,7 +90,7 @@ namespace ValvivelBridge.Tests
             Find<Button>("btnSave").PerformClick();
             Pump();
 
-            Assert.EndsWith("}", File.ReadAllText(ConfigurationHelper.GetCofigurationFileLocation()).Decrypt(), StringComparison.Ordinal);
+            Assert.EndsWith("}", File.ReadAllText(ConfigurationHelper.GetConfigurationFileLocation()).Decrypt(), StringComparison.Ordinal);
             var saved = ConfigurationHelper.Load();
             var site = saved.SiteList.Single();
             Assert.Equal("bridge.log", saved.LogFileName);

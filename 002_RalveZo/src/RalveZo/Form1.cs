@@ -207,7 +207,7 @@ namespace RalveZo
             {
                 AppendLog("**E**", "The service was not told of the new settings: " + ex.Message);
             }
-            AppendLog("**I**", "Settings saved to " + ConfigurationHelper.GetCofigurationFileLocation());
+            AppendLog("**I**", "Settings saved to " + ConfigurationHelper.GetConfigurationFileLocation());
         }
 
         #endregion

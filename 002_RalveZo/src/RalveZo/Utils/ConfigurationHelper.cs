@@ -53,7 +53,7 @@ namespace RalveZo.Utils
         private const string CONFIG_FILE_NAME = "SLCloudBridgeAppSettings.config";
 
 
-        public static string GetCofigurationFileLocation()
+        public static string GetConfigurationFileLocation()
         {
             var configFilePath = ConfigurationManager.AppSettings["ConfigFilePath"] ?? UserPath;
             return Path.Combine(configFilePath, CONFIG_FILE_NAME);
@@ -63,7 +63,7 @@ namespace RalveZo.Utils
         {
             try
             {
-                string appConfigFile = GetCofigurationFileLocation();
+                string appConfigFile = GetConfigurationFileLocation();
                 if (appConfigFile != null && File.Exists(appConfigFile))
                 {
                     string configText = File.ReadAllText(appConfigFile, Encoding.UTF8);
@@ -86,7 +86,7 @@ namespace RalveZo.Utils
             {
                 string appConfigText = JsonConvert.SerializeObject(appConfig);
                 string encodedConfigText = appConfigText.Encrypt();
-                string appConfigFile = GetCofigurationFileLocation();
+                string appConfigFile = GetConfigurationFileLocation();
                 if (appConfigFile != null && !File.Exists(appConfigFile))
                 {
                     Directory.CreateDirectory(Path.GetDirectoryName(appConfigFile));
