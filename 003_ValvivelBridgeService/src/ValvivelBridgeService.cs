@@ -187,8 +187,7 @@ namespace ValvivelBridgeService
                 if ((Index >= 0 && Index < AppStatusSiteList.Count))
                 {
                     clsAppStatusSite Site = AppStatusSiteList[Index];
-                    Type t = typeof(clsAppStatusSite);
-                    PropertyInfo pi = t.GetProperty(PropertyName);
+                    PropertyInfo pi = typeof(clsAppStatusSite).GetProperty(PropertyName);
                     if (pi != null)
                     {
                         object oldV = pi.GetValue(Site);

@@ -135,8 +135,6 @@ Public Class ApiManager
             LogManager.LogDebug("Endpoint URL Received: " & MyEndpoint?.SLSyncAPIEndpoint)
             Return MyEndpoint?.SLSyncAPIEndpoint
         Catch ex As WebException
-            Dim sTempErr As String
-            sTempErr = ex.Message
             ex.Response?.Close()
             LogManager.LogError("ex.Message=" & ex.Message)
             Return ""
@@ -550,8 +548,6 @@ Public Class ApiManager
     ''' </summary>
     Public Function APICardAssignToUnit(ByVal CardID As Integer, ByVal UnitID As Integer) As Integer
         Try
-            Dim jset As New Newtonsoft.Json.JsonSerializerSettings
-            jset.NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore
             Dim MyParams As List(Of String)
 
             MyParams = IssueRequest(APISiteURL & "/v2/cards/" & CardID.ToString & "/tounits/" & UnitID.ToString, AuthToken, "PUT")
@@ -1026,7 +1022,6 @@ Public Class ApiManager
             Dim jset As New Newtonsoft.Json.JsonSerializerSettings
             jset.NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore
             Dim payload As String = JsonConvert.SerializeObject(PMSDataItem, jset)
-            Dim PMSDataItems = New List(Of String) From {payload}
             Dim MyParams As List(Of String)
 
             MyParams = IssueRequest(APISiteURL & "/v2/sites/processData", AuthToken, "POST", payload.Length, payload)
@@ -1063,7 +1058,6 @@ Public Class ApiManager
             Dim jset As New Newtonsoft.Json.JsonSerializerSettings
             jset.NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore
             Dim payload As String = JsonConvert.SerializeObject(PMSDataResult, jset)
-            Dim PMSDataResults = New List(Of String) From {payload}
             Dim MyParams As List(Of String)
 
             MyParams = IssueRequest(APISiteURL & "/v2/sites/processResult", AuthToken, "POST", payload.Length, payload)

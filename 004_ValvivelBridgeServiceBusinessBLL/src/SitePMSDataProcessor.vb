@@ -256,10 +256,9 @@ Partial Public Class SitePMSDataProcessor
                     Item.resultStatus = "Rented"
                 End If
             End If
-            Dim LeaveUnitNameParam As Boolean = Me.LeaveUnitName
             If Not vacantUnit Then
                 If Item.UserInfo.LastName.Length > 0 And Item.UserInfo.FirstName.Length = 0 Then
-                    If Not LeaveUnitNameParam Then
+                    If Not LeaveUnitName Then
                         Item.UserInfo.FirstName = Item.UnitInfo.UnitName
                         If Item.UserSalutation.Length = 0 Then Item.UserSalutation = Item.UserInfo.LastName
                     End If
@@ -312,10 +311,10 @@ Partial Public Class SitePMSDataProcessor
     End Function
     Private Sub StatusUpdate_ProcessingState(ByVal CurrentRecIndex As Integer)
         If CurrentRecIndex < 0 Then
-            StatusUpdate_SetState(StatusListIndex, String.Format("Idle"))
+            StatusUpdate_SetState(StatusListIndex, "Idle")
         Else
             If PMSDataList.Count = 0 Then
-                StatusUpdate_SetState(StatusListIndex, String.Format("Starting Data Synchronization..."))
+                StatusUpdate_SetState(StatusListIndex, "Starting Data Synchronization...")
             Else
                 StatusUpdate_SetState(StatusListIndex, String.Format("Processing {0} of {1} Records", CurrentRecIndex, Me.PMSDataList.Count))
             End If
@@ -859,8 +858,7 @@ Partial Public Class SitePMSDataProcessor
             Return UnitName
         ElseIf Char.IsNumber(UnitName(0)) Then
             'Remove leading zeros from Unit Number
-            Dim tUnitName As String = UnitName.TrimStart("0")
-            Return tUnitName
+            Return UnitName.TrimStart("0")
         Else
             Return UnitName.Substring(0, 1) & UnitName.Substring(1).TrimStart("0")
         End If
@@ -1083,21 +1081,9 @@ Partial Public Class SitePMSDataProcessor
 
         Dim count As Integer
         Dim r As Boolean = False
-        Dim ubyte(256) As Byte
-        Dim vNeedsCleaning As Boolean = False
-
-        Dim sCardHolder As String = ""
-        Dim sFirstName As String = ""
-        Dim sLastName As String = ""
-        Dim newName As String = ""
-        Dim newCardHolder As String = ""
-        Dim newFirstName As String = ""
-        Dim newLastName As String = ""
 
         Dim SingleQuote As String = "'"
         Dim SingleQuoteReplace As String = "''"
-        Dim lastFirstFlag As Boolean = False
-        Dim xtUserSalutation As String
 
         vReturnValue = unitName.Replace(SingleQuote, SingleQuoteReplace)
 
@@ -1118,16 +1104,6 @@ Partial Public Class SitePMSDataProcessor
             Next count
 
             vReturnValue = scrub
-
-            'card holder fields
-            xtUserSalutation = ""
-            sCardHolder = ""
-            sFirstName = ""
-            sLastName = ""
-            newName = ""
-            newCardHolder = ""
-            newFirstName = ""
-            newLastName = ""
 
             Return vReturnValue
         End If
@@ -1241,7 +1217,6 @@ Partial Public Class SitePMSDataProcessor
 
 
     Private Sub ReadPMSDataFile(filepath As String)
-        Dim PMSFileInfo As New FileInfo(filepath)
         PMSDataList.Clear()
         '**** Read PMS File in directory
         StatusUpdate_ProcessingState(0)
@@ -1368,14 +1343,13 @@ Partial Public Class SitePMSDataProcessor
                             pdataItem.UserInfo.EasyCodeEligible = False
                         End If
                         Dim reverseCodesFlag As Boolean = False
-                        Dim convert_Q_Z_Flag As Boolean = ConvertTrailingQ_Z
                         If pdataItem.UnitInfo.UnitName = "" And pdataItem.UserNumber = 0 Then
-                            If (reverseCodesFlag Or Not convert_Q_Z_Flag) Then
+                            If (reverseCodesFlag Or Not ConvertTrailingQ_Z) Then
                                 pdataItem.UserNumber = 1
                             End If
                         Else
                             If pdataItem.UnitInfo.UnitName.Length > 1 Then
-                                Dim lastChar As Char = pdataItem.UnitInfo.UnitName(pdataItem.UnitInfo.UnitName.Length - 1).ToString
+                                Dim lastChar As Char = pdataItem.UnitInfo.UnitName(pdataItem.UnitInfo.UnitName.Length - 1)
                                 If Char.IsLetter(lastChar) And (New Char() {"Q", "R", "S", "T", "U", "V", "W", "X", "Y", "Z"}).Contains(lastChar) Then
                                     If lastChar >= "Q"c And lastChar <= "Z"c Then
                                         pdataItem.UserNumber = 90 - Asc(lastChar) + 2
