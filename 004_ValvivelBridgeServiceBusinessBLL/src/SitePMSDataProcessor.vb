@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Text
-Imports System.IO
 Imports System.Reflection
 
 Partial Public Class SitePMSDataProcessor
